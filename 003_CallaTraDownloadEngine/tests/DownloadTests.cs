@@ -1,0 +1,69 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Threading;
+using CallaTra_Download_Engine;
+using Xunit;
+
+public class DownloadTests : IDisposable
+{
+    readonly string folder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString());
+
+    public DownloadTests()
+    {
+        Directory.CreateDirectory(Path.Combine(folder, "share"));
+        File.WriteAllText(Path.Combine(folder, "share", "b.zip"), "second");
+        File.WriteAllText(Path.Combine(folder, "share", "a.txt"), "first");
+    }
+
+    public void Dispose() { Directory.Delete(folder, true); }
+
+    int Download(DownloadTask task, List<DownloadTask.TaskProgressChangedEventArgs> progress)
+    {
+        int status = int.MinValue;
+        var done = new ManualResetEvent(false);
+        task.DownloadProgressChanged += e => { lock (progress) progress.Add(e); };
+        task.DownloadFileCompleted += s => { status = s; done.Set(); };
+        task.StartDownlaod();
+        Assert.True(done.WaitOne(10000));
+        return status;
+    }
+
+    [Fact]
+    public void DownloadTaskDownloadsAFile()
+    {
+        byte[] content = new byte[300000];
+        new Random(3).NextBytes(content);
+        File.WriteAllBytes(Path.Combine(folder, "big.bin"), content);
+        using (var files = new StubServer("-m http.server --bind 127.0.0.1 -d \"" + folder + "\" {0}"))
+        {
+            var progress = new List<DownloadTask.TaskProgressChangedEventArgs>();
+            string local = Path.Combine(folder, "copy.bin");
+            var task = new DownloadTask(files.Address + "big.bin", local, DownloadTask.Mode.File) { TaskInfo = "big" };
+            Assert.Equal(1, Download(task, progress));
+            Assert.Equal(content, File.ReadAllBytes(local));
+            Assert.NotEmpty(progress);
+            Assert.All(progress, e => Assert.Equal("big", e.TaskInfo));
+            Assert.Equal(content.Length, progress[progress.Count - 1].BytesReceived);
+            Assert.Equal(content.Length, task.TotalSize);
+
+            var missing = new DownloadTask(files.Address + "missing.bin", Path.Combine(folder, "missing.bin"), DownloadTask.Mode.File);
+            Assert.Equal(0, Download(missing, progress));
+        }
+        Assert.Equal(-1, Download(new DownloadTask(), new List<DownloadTask.TaskProgressChangedEventArgs>()));
+    }
+
+    [Fact]
+    public void AnalysisPhysicsAddressResolvesShareEntries()
+    {
+        using (var page = new StubServer("stubs/sharepage.py {0} \"" + folder + "\""))
+        {
+            string share = page.Address + "pan.baidu/s/share";
+            string host = page.Address.Replace("http://", "http://www.");
+            Assert.Equal(host + "share/a.txt", DownloadHelper.AnalysisPhysicsAddress(share, "0"));
+            Assert.Equal(host + "share/b.zip", DownloadHelper.AnalysisPhysicsAddress(share, "1"));
+            Assert.Equal(share, DownloadHelper.AnalysisPhysicsAddress(share, "2"));
+            Assert.Equal(page.Address + "share/a.txt", DownloadHelper.AnalysisPhysicsAddress(page.Address + "share/a.txt", "x"));
+        }
+    }
+}
