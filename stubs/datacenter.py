@@ -9,14 +9,14 @@ clients' percent-encoded UTF-8 bytes), password and code from the query. Global_
 the software registration check, a licence check: it always refuses and no key is ever made, so
 the keyed .asp login and exit always fail. Any other path: 404.
 """
-import sys
-from http.server import BaseHTTPRequestHandler, HTTPServer
 from urllib.parse import parse_qs, urlsplit
+
+from loopback import Handler, serve
 
 accounts = {}  # user name -> {"password", "id", "online"}
 
 
-class DataCenter(BaseHTTPRequestHandler):
+class DataCenter(Handler):
     def do_GET(self):
         url = urlsplit(self.path)
         query = {k: v[0] for k, v in parse_qs(url.query, keep_blank_values=True).items()}
@@ -50,17 +50,6 @@ class DataCenter(BaseHTTPRequestHandler):
             return self.reply(404, "Not Found: " + url.path)
         self.reply(200, body)
 
-    def reply(self, status, body):
-        data = body.encode("utf-8")
-        self.send_response(status)
-        self.send_header("Content-Type", "text/plain; charset=utf-8")
-        self.send_header("Content-Length", str(len(data)))
-        self.end_headers()
-        self.wfile.write(data)
-
-    def log_message(self, format, *args):
-        pass
-
 
 if __name__ == "__main__":
-    HTTPServer(("127.0.0.1", int(sys.argv[1])), DataCenter).serve_forever()
+    serve(DataCenter)

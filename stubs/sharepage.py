@@ -12,11 +12,14 @@ Any other path: 404.
 import json
 import os
 import sys
-from http.server import BaseHTTPRequestHandler, HTTPServer
 from urllib.parse import quote, unquote, urlsplit
 
+from loopback import Handler, serve
 
-class SharePage(BaseHTTPRequestHandler):
+
+class SharePage(Handler):
+    content_type = "text/html; charset=utf-8"
+
     def do_GET(self):
         path = unquote(urlsplit(self.path).path)
         folder = path.rstrip("/").rsplit("/", 1)[-1]
@@ -34,17 +37,6 @@ class SharePage(BaseHTTPRequestHandler):
         self.reply(200, '<html><body><script type="text/javascript">/*<![CDATA[*/\n'
                         'yunData.setData("%s");/*]]>*/</script></body></html>' % listing)
 
-    def reply(self, status, body):
-        data = body.encode("utf-8")
-        self.send_response(status)
-        self.send_header("Content-Type", "text/html; charset=utf-8")
-        self.send_header("Content-Length", str(len(data)))
-        self.end_headers()
-        self.wfile.write(data)
-
-    def log_message(self, format, *args):
-        pass
-
 
 if __name__ == "__main__":
-    HTTPServer(("127.0.0.1", int(sys.argv[1])), SharePage).serve_forever()
+    serve(SharePage)
