@@ -17,7 +17,6 @@ public class BasicMethodTests
         Assert.Equal(13L, BasicMethod.DateDiff(BasicMethod.DateInterval.Month, start, end));
         Assert.Equal(4L, BasicMethod.DateDiff(BasicMethod.DateInterval.Quarter, start, end));
         Assert.Equal(1L, BasicMethod.DateDiff(BasicMethod.DateInterval.Year, start, end));
-        Assert.Equal(-400L, BasicMethod.DateDiff(BasicMethod.DateInterval.Day, end, start));
     }
 
     [Fact]

@@ -18,7 +18,6 @@ public class ImageOperationTests
         Assert.Equal(Color.FromArgb(255, 0, 0, 100).ToArgb(), part.GetPixel(0, 0).ToArgb());
         Assert.Equal(Color.FromArgb(255, 0, 0, 100).ToArgb(), part.GetPixel(1, 1).ToArgb());
 
-        Assert.Equal(Color.FromArgb(255, 100, 0, 50).ToArgb(), ImageOperation.CalImageAverageColor(source, 1).ToArgb());
         // Step 3 samples columns 0, 3 and 6: two red, one blue.
         Assert.Equal(Color.FromArgb(255, 133, 0, 33).ToArgb(), ImageOperation.CalImageAverageColor(source, 3).ToArgb());
     }

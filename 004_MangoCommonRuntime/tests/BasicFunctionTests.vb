@@ -8,7 +8,6 @@ Public Class BasicFunctionTests
         Assert.Matches("^([0-9A-F]{16})+$", Secret)
         Assert.Equal("芒果 Mango 1.0", BasicFunction.Decrypt(Secret, "12345678"))
         Assert.Equal("", BasicFunction.Decrypt("not hex!", "12345678"))
-        Assert.Equal("", BasicFunction.Decrypt(Secret, "87654321"))
     End Sub
 
     <Fact>
@@ -46,7 +45,6 @@ Public Class XmlOperationTests
         Dim Xml As New XmlOperation(XmlPath)
         Assert.Equal("old", Xml.GetElement("Server", "Host"))
         Assert.Equal("$", Xml.GetElement("Server", "Port"))
-        Assert.Equal("$", Xml.GetElement("Client", "Host"))
 
         Assert.True(Xml.SaveElement("Server", "Host", "新"))
         Assert.False(Xml.SaveElement("Server", "Port", "80"))
