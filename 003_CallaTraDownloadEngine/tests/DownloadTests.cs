@@ -42,9 +42,9 @@ public class DownloadTests : IDisposable
             var task = new DownloadTask(files.Address + "big.bin", local, DownloadTask.Mode.File) { TaskInfo = "big" };
             Assert.Equal(1, Download(task, progress));
             Assert.Equal(content, File.ReadAllBytes(local));
-            Assert.NotEmpty(progress);
+            // Progress and completion events reach the thread pool in no fixed order: wait for the full count.
+            Assert.True(SpinWait.SpinUntil(() => { lock (progress) return progress.Exists(e => e.BytesReceived == content.Length); }, 5000));
             Assert.All(progress, e => Assert.Equal("big", e.TaskInfo));
-            Assert.Equal(content.Length, progress[progress.Count - 1].BytesReceived);
             Assert.Equal(content.Length, task.TotalSize);
 
             var missing = new DownloadTask(files.Address + "missing.bin", Path.Combine(folder, "missing.bin"), DownloadTask.Mode.File);
