@@ -133,7 +133,7 @@ namespace CharmCommonMethod
             {
                 if (File.Exists(filePath))
                 {
-                    System.IO.FileStream fs = File.Open(filePath, System.IO.FileMode.Open);
+                    System.IO.FileStream fs = File.Open(filePath, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read);
                     try
                     {
                         int i = 0;
@@ -221,6 +221,8 @@ namespace CharmCommonMethod
                         sum += i;
                         fs.Write(bytes, 0, i);
                     }
+                    if (sum < fileLen)
+                        return false;
                 }
                 catch (Exception e)
                 {
@@ -249,13 +251,13 @@ namespace CharmCommonMethod
         /// <returns></returns>
         public long GetSize(System.Net.Sockets.NetworkStream ns, int sizeLength)
         {
-            int sizeFileLength = 0;
+            long sizeFileLength = 0;
             byte[] clientMsg = new byte[sizeLength];
             try
             {
                 if (ns.Read(clientMsg, 0, sizeLength) == sizeLength)
                 {
-                    sizeFileLength = BitConverter.ToInt32(clientMsg, 0);
+                    sizeFileLength = BitConverter.ToInt64(clientMsg, 0);
                 }
                 else
                     return 0;

@@ -55,10 +55,10 @@ namespace CharmCommonMethod
         {
             int width = imgSource.Width;
             int height = imgSource.Height;
-            int r = 0;
-            int g = 0;
-            int b = 0;
-            int alpha = 0;
+            long r = 0;
+            long g = 0;
+            long b = 0;
+            long alpha = 0;
             int num = 0;
             System.Drawing.Color pix = System.Drawing.Color.Empty;
 
@@ -79,7 +79,7 @@ namespace CharmCommonMethod
             g /= num;
             b /= num;
             alpha /= num;
-            pix = System.Drawing.Color.FromArgb(alpha, r, g, b);
+            pix = System.Drawing.Color.FromArgb((int)alpha, (int)r, (int)g, (int)b);
             return pix;
         }
     }

@@ -48,8 +48,32 @@ public class FileOperationTests
                 Assert.Equal(content, File.ReadAllBytes(target));
                 Assert.False(transmission.SendFile(source + ".missing", sending));
 
+                // Another reader holds the file open: sending only needs read access.
+                File.WriteAllText(source, "shared");
+                using (File.OpenRead(source))
+                {
+                    send = Task.Run(() => transmission.SendFile(source, sending));
+                    Assert.Same(send, await Task.WhenAny(send, Task.Delay(10000)));
+                    Assert.True(await send);
+                }
+                Assert.True(transmission.ReceiveFile(target, receiving));
+                Assert.Equal("shared", File.ReadAllText(target));
+
                 Assert.True(transmission.SendMessage("你好, transmission", sending));
                 Assert.Equal("你好, transmission", transmission.ReceiveMessage(receiving));
+
+                // The 8-byte length of a file of 2 GiB or more.
+                byte[] header = new byte[32];
+                BitConverter.GetBytes(3L << 31).CopyTo(header, 0);
+                sending.Write(header, 0, 32);
+                Assert.Equal(3L << 31, transmission.GetSize(receiving, 32));
+
+                // The connection closes before the announced 100 bytes have arrived.
+                BitConverter.GetBytes(100L).CopyTo(header, 0);
+                sending.Write(header, 0, 32);
+                sending.Write(content, 0, 10);
+                client.Close();
+                Assert.False(transmission.ReceiveFile(target, receiving));
             }
         }
         listener.Stop();

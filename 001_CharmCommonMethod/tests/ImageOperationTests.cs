@@ -20,5 +20,11 @@ public class ImageOperationTests
 
         // Step 3 samples columns 0, 3 and 6: two red, one blue.
         Assert.Equal(Color.FromArgb(255, 133, 0, 33).ToArgb(), ImageOperation.CalImageAverageColor(source, 3).ToArgb());
+
+        // A photo of about 8.5 megapixels, each step one: its sums pass int's range.
+        var photo = new Bitmap(2920, 2920);
+        using (var g = Graphics.FromImage(photo))
+            g.Clear(Color.White);
+        Assert.Equal(Color.White.ToArgb(), ImageOperation.CalImageAverageColor(photo, 1).ToArgb());
     }
 }
