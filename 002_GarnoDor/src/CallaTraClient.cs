@@ -234,7 +234,7 @@ namespace GarnoDor
 			string __loadAddress = loadAddress;
 			__loadAddress = __loadAddress.Replace("$ID", this.__userID);
 			__loadAddress = __loadAddress.Replace("$USERNAME", StringToUnicode(this.__username));
-			__loadAddress = __loadAddress.Replace("$PASSWORD", this.__password);
+			__loadAddress = __loadAddress.Replace("$PASSWORD", WebUtility.UrlEncode(this.__password));
 			__loadAddress = __loadAddress.Replace("$SOFTCODE", this.__softCode);
 			if (this.__showServerErrorDetail)
 			{
@@ -366,6 +366,7 @@ namespace GarnoDor
 			myProcess.StartInfo.FileName = appPath + @"\CallaTraLiveUpdate_DL.exe";
 			myProcess.StartInfo.Arguments = softName + " " + softVerInfo + " " + appPath.Replace(" ", "%20") + " " + this.__softCode;
 			myProcess.Start();
+			myProcess.Dispose();
  		}
 
 		/// <summary>
@@ -377,7 +378,7 @@ namespace GarnoDor
 			byte[] uniCode = Encoding.Default.GetBytes(srcStr);
 			for (int i = 0; i < uniCode.Length; i++)
 			{
-				uniStrs += "%" + Convert.ToString(uniCode[i], 16);
+				uniStrs += "%" + uniCode[i].ToString("X2");
 			}
 			uniStrs = uniStrs.ToUpper();
 			return uniStrs;

@@ -23,6 +23,10 @@ public class CallaTraClientTests : IDisposable
         Assert.Equal(Result.SuccessfulRegister, client.ClientRegister());
         Assert.Equal(Result.UsernameNotAvailable, client.ClientRegister());
         Assert.Equal(Result.SuccessfulRegister, Client("张四", "secret").ClientRegister());
+        // A password with characters that a query reserves reaches the server whole.
+        Assert.Equal(Result.SuccessfulRegister, Client("张五", "a&b #1+").ClientRegister());
+        Assert.Equal(Result.AccountNotAvailable, Client("张五", "a").ClientLogin());
+        Assert.Equal(Result.SuccessfulLogin, Client("张五", "a&b #1+").ClientLogin());
 
         Assert.Equal(Result.AccountNotAvailable, Client("张三", "wrong").ClientLogin());
         Assert.Equal(Result.SuccessfulLogin, client.ClientLogin());

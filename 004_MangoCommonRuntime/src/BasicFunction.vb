@@ -67,7 +67,7 @@ Public Class BasicFunction
             Dim Index As Integer
             Dim MyString As String = ""
             For Index = 0 To UBound(MyByte)
-                MyString = MyString & "%" & Convert.ToString(MyByte(Index), 16)
+                MyString = MyString & "%" & MyByte(Index).ToString("X2")
             Next 'Index
             Return MyString.ToUpper
         Else

@@ -66,7 +66,7 @@ Public Class MangoDCS
         LoadAddress = Replace(LoadAddress, "$GUILDNAME", GuildName)
         LoadAddress = Replace(LoadAddress, "$GUILDNUM", GuildNum)
         LoadAddress = Replace(LoadAddress, "$USERNAME", BasicFunction.StringToUnicode(Username))
-        LoadAddress = Replace(LoadAddress, "$PASSWORD", Password)
+        LoadAddress = Replace(LoadAddress, "$PASSWORD", WebUtility.UrlEncode(Password))
         LoadAddress = Replace(LoadAddress, "$ID", UserID)
         LoadAddress = Replace(LoadAddress, "$SOFTCODE", SoftCode)
         LoadAddress = Replace(LoadAddress, "$KEY", OpKey)
@@ -88,7 +88,7 @@ Public Class MangoDCS
             IO.File.Delete(AppPath + "\Updater_DL.exe")
         End If
         IO.File.Copy(AppPath + "\Updater.exe", AppPath + "\Updater_DL.exe")
-        Shell("""" + AppPath + "\Updater_DL.exe"" " + SoftCode + " " + SoftVerInfo + " " + SoftName, AppWinStyle.NormalFocus)
+        Shell("""" + AppPath + "\Updater_DL.exe"" " + SoftCode + " " + SoftVerInfo + " """ + SoftName + """", AppWinStyle.NormalFocus)
     End Sub
 
     ''' <summary>

@@ -19,6 +19,12 @@ Public Class MangoDCSTests
             Assert.Equal("1", DCS.ServerLogin())
             Assert.Equal("1", DCS.ServerExit())
             Assert.Equal("ErrorCode011|1", DCS.GetDetail("_Global_Files/Global_User_Login.aspx?username=$USERNAME&password=$PASSWORD&code=$SOFTCODE"))
+            ' A password with characters that a query reserves reaches the server whole.
+            Dim Reserved As New MangoDCS(DataCenter.Address & "Mango/", "07") With {.Username = "赵六", .Password = "a&b #1+"}
+            Assert.Equal("0", Reserved.Register())
+            Assert.Equal("ErrorCode011|2", Reserved.GetDetail("_Global_Files/Global_User_Login.aspx?username=$USERNAME&password=$PASSWORD"))
+            Reserved.Password = "a"
+            Assert.Equal("ErrorCode174", Reserved.GetDetail("_Global_Files/Global_User_Login.aspx?username=$USERNAME&password=$PASSWORD"))
             Assert.Equal("-2", New MangoDCS("http://127.0.0.1:1/", "07").Register())
         End Using
     End Sub
