@@ -37,6 +37,7 @@ namespace CallaTra_Download_Engine
             WebClient wc = new WebClient();
             wc.Proxy = null;
             string content = wc.DownloadString(srcAddress);
+            wc.Dispose();
             // The page embeds a JSON list with escaped quotes; everything before the first fs_id
             // entry is dropped.
             content = content.Substring(content.IndexOf("{\\\"fs_id\\\":"));

@@ -208,10 +208,9 @@ namespace CallaTra_Download_Engine
         {
             if (DownloadFileCompleted != null)
             {
-                // Success depends only on whether any progress reported bytes. Cancellation and
-                // errors on e are not checked, so a transfer that failed after receiving data
-                // still reports 1, and a completion with no progress event reports 0.
-                if (DownloadSize == 0)
+                // A transfer that failed or was cancelled, or a completion with no progress event,
+                // reports 0.
+                if (DownloadSize == 0 || e.Error != null || e.Cancelled)
                     DownloadFileCompleted(0);
                 else
                     DownloadFileCompleted(1);

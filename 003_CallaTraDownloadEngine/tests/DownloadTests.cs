@@ -1,6 +1,9 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Net;
+using System.Net.Sockets;
+using System.Text;
 using System.Threading;
 using CallaTra_Download_Engine;
 using Xunit;
@@ -49,6 +52,24 @@ public class DownloadTests : IDisposable
 
             var missing = new DownloadTask(files.Address + "missing.bin", Path.Combine(folder, "missing.bin"), DownloadTask.Mode.File);
             Assert.Equal(0, Download(missing, progress));
+
+            // A transfer cut off after some bytes have arrived fails.
+            var listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            ThreadPool.QueueUserWorkItem(_ =>
+            {
+                using (var peer = listener.AcceptTcpClient())
+                {
+                    NetworkStream stream = peer.GetStream();
+                    stream.Read(new byte[4096], 0, 4096);
+                    byte[] head = Encoding.ASCII.GetBytes("HTTP/1.1 200 OK\r\nTransfer-Encoding: chunked\r\n\r\n2710\r\n");
+                    stream.Write(head, 0, head.Length);
+                    stream.Write(new byte[5000], 0, 5000);
+                }
+            });
+            var cut = new DownloadTask("http://127.0.0.1:" + ((IPEndPoint)listener.LocalEndpoint).Port + "/cut.bin", Path.Combine(folder, "cut.bin"), DownloadTask.Mode.File);
+            Assert.Equal(0, Download(cut, progress));
+            listener.Stop();
         }
         Assert.Equal(-1, Download(new DownloadTask(), new List<DownloadTask.TaskProgressChangedEventArgs>()));
     }
