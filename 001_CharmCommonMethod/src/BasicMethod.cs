@@ -69,19 +69,19 @@ namespace CharmCommonMethod
                     lngDateDiffValue = (long)TS.TotalHours;
                     break;
                 case DateInterval.Day:
-                    lngDateDiffValue = (long)TS.Days;
+                    lngDateDiffValue = TS.Days;
                     break;
                 case DateInterval.Week:
-                    lngDateDiffValue = (long)(TS.Days / 7);
+                    lngDateDiffValue = TS.Days / 7;
                     break;
                 case DateInterval.Month:
-                    lngDateDiffValue = (long)(TS.Days / 30);
+                    lngDateDiffValue = TS.Days / 30;
                     break;
                 case DateInterval.Quarter:
-                    lngDateDiffValue = (long)((TS.Days / 30) / 3);
+                    lngDateDiffValue = (TS.Days / 30) / 3;
                     break;
                 case DateInterval.Year:
-                    lngDateDiffValue = (long)(TS.Days / 365);
+                    lngDateDiffValue = TS.Days / 365;
                     break;
             }
             return (lngDateDiffValue);
@@ -93,7 +93,7 @@ namespace CharmCommonMethod
         /// <param name="e">The System.Windows.Forms. key-press event argument.. </param>
         public static void InputNumberOnly(object sender, System.Windows.Forms.KeyPressEventArgs e)
         {
-            if (!(char.IsDigit(e.KeyChar) || e.KeyChar == 8))
+            if (!(char.IsDigit(e.KeyChar) || e.KeyChar == (char)System.Windows.Forms.Keys.Back))
             {
                 e.Handled = true;
             }

@@ -16,7 +16,6 @@ namespace CharmCommonMethod
         /// <param name="filePath">The file path. </param>
         public FileOperation(string filePath)
         {
-            this.filePath = string.Empty;
             this.filePath = filePath;
         }
 
@@ -303,7 +302,7 @@ namespace CharmCommonMethod
         /// <returns></returns>
         public string ReceiveMessage(System.Net.Sockets.NetworkStream ns)
         {
-            string recieveMessage = string.Empty;
+            string receiveMessage = string.Empty;
             try
             {
                 int messageLength = 0;
@@ -314,7 +313,7 @@ namespace CharmCommonMethod
 
                 messageLength = (int)GetSize(ns, 8);
                 if (messageLength < 0 || messageLength > message.Length)
-                    return recieveMessage;
+                    return receiveMessage;
                 fullMessage = new byte[messageLength];
 
                 while ((msgLength < messageLength) && (i = ns.Read(fullMessage, 0, messageLength - msgLength)) != 0)
@@ -322,13 +321,13 @@ namespace CharmCommonMethod
                     Array.Copy(fullMessage, 0, message, msgLength, i);
                     msgLength += i;
                 }
-                recieveMessage = System.Text.Encoding.UTF8.GetString(message, 0, msgLength);
+                receiveMessage = System.Text.Encoding.UTF8.GetString(message, 0, msgLength);
             }
             catch (Exception e)
             {
                 MessageBox.Show(e.Message, "Common Method Class - ReceiveMessage");
             }
-            return recieveMessage;
+            return receiveMessage;
         }
 
         /// <summary>
