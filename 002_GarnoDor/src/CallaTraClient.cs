@@ -3,7 +3,6 @@ using System.IO;
 using System.Net;
 using System.Text;
 using System.Diagnostics;
-using System.Runtime.CompilerServices;
 
 namespace GarnoDor
 {
@@ -90,7 +89,7 @@ namespace GarnoDor
 			string[] __getResponseVars;
 			this.__overheadInfo = null;
 			__getResponse = this.GetResponse(
-				"_Global_Files/Global_User_Login.aspx?username=$USERNAME&password=$PASSWORD&code=" + this.__softCode.ToString() );
+				"_Global_Files/Global_User_Login.aspx?username=$USERNAME&password=$PASSWORD&code=" + this.__softCode );
 
 			if (__getResponse != null)
 			{
@@ -146,7 +145,7 @@ namespace GarnoDor
 		{
 			string __getResponse;
 			__getResponse = this.GetResponse(
-				"_Global_Files/Global_User_Exit.aspx?username=$USERNAME&password=$PASSWORD&code=" + this.__softCode.ToString() );
+				"_Global_Files/Global_User_Exit.aspx?username=$USERNAME&password=$PASSWORD&code=" + this.__softCode );
 
 			if (__getResponse != null)
 			{
@@ -270,9 +269,7 @@ namespace GarnoDor
 		/// </summary>
 		public bool ShowServerErrorDetail
 		{
-			[MethodImpl(MethodImplOptions.NoInlining)]
 			get { return __showServerErrorDetail; }
-			[MethodImpl(MethodImplOptions.NoInlining)]
 			set { __showServerErrorDetail = value; }
 		}
 
@@ -281,9 +278,7 @@ namespace GarnoDor
 		/// </summary>
 		public string HostAddress
 		{
-			[MethodImpl(MethodImplOptions.NoInlining)]
 			get { return __hostAddress; }
-			[MethodImpl(MethodImplOptions.NoInlining)]
 			set { __hostAddress = value; }
 		}
 
@@ -292,9 +287,7 @@ namespace GarnoDor
 		/// </summary>
 		public string Username
 		{
-			[MethodImpl(MethodImplOptions.NoInlining)]
 			get { return __username; }
-			[MethodImpl(MethodImplOptions.NoInlining)]
 			set { __username = value; }
 		}
 
@@ -303,9 +296,7 @@ namespace GarnoDor
 		/// </summary>
 		public string Password
 		{
-			[MethodImpl(MethodImplOptions.NoInlining)]
 			get { return __password; }
-			[MethodImpl(MethodImplOptions.NoInlining)]
 			set { __password = value; }
 		}
 
@@ -314,9 +305,7 @@ namespace GarnoDor
 		/// </summary>
 		public string UserID
 		{
-			[MethodImpl(MethodImplOptions.NoInlining)]
 			get { return __userID; }
-			[MethodImpl(MethodImplOptions.NoInlining)]
 			set { __userID = value; }
 		}
 
@@ -325,9 +314,7 @@ namespace GarnoDor
 		/// </summary>
 		public string UserInfo
 		{
-			[MethodImpl(MethodImplOptions.NoInlining)]
 			get { return __userInfo; }
-			[MethodImpl(MethodImplOptions.NoInlining)]
 			set { __userInfo = value; }
 		}
 
@@ -336,9 +323,7 @@ namespace GarnoDor
 		/// </summary>
 		public string AppDataPath
 		{
-			[MethodImpl(MethodImplOptions.NoInlining)]
 			get { return __appDataPath; }
-			[MethodImpl(MethodImplOptions.NoInlining)]
 			set { __appDataPath = value; }
 		}
 
@@ -347,7 +332,6 @@ namespace GarnoDor
 		/// </summary>
 		public string OverheadInfo
 		{
-			[MethodImpl(MethodImplOptions.NoInlining)]
 			get { return __overheadInfo; }
 		}
 		#endregion
