@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Net;
-using System.Runtime.CompilerServices;
 
 namespace CallaTra_Download_Engine
 {
@@ -13,7 +12,6 @@ namespace CallaTra_Download_Engine
         /// <param name="srcAddress">要分析的地址</param>
         /// <param name="optionalInfo">可选信息</param>
         /// <returns>分析后的物理地址</returns>
-        [MethodImpl(MethodImplOptions.NoInlining)]
         public static string AnalysisPhysicsAddress(string srcAddress,string optionalInfo)
         {
             // Any address without "baidu" in it is returned unchanged, and so is optionalInfo,
@@ -30,7 +28,6 @@ namespace CallaTra_Download_Engine
         /// <summary>
         /// 处理百度云网盘地址
         /// </summary>
-        [MethodImpl(MethodImplOptions.NoInlining)]
         private static string BaiduDownloadAddressHandler(string srcAddress, int listIndex)
         {
             string address = srcAddress;

@@ -1,7 +1,6 @@
 using System;
 using System.Net;
 using System.ComponentModel;
-using System.Runtime.CompilerServices;
 
 namespace CallaTra_Download_Engine
 {
@@ -84,29 +83,29 @@ namespace CallaTra_Download_Engine
         /// <summary>
         /// 下载模式
         /// </summary>
-        public Mode DownloadMode { [MethodImpl(MethodImplOptions.NoInlining)] get; [MethodImpl(MethodImplOptions.NoInlining)] set; }
+        public Mode DownloadMode { get; set; }
         /// <summary>
         /// 远程地址
         /// </summary>
-        public string RemoteAddress { [MethodImpl(MethodImplOptions.NoInlining)] get; [MethodImpl(MethodImplOptions.NoInlining)] set; }
+        public string RemoteAddress { get; set; }
         /// <summary>
         /// 本地地址
         /// </summary>
-        public string LocalPath { [MethodImpl(MethodImplOptions.NoInlining)] get; [MethodImpl(MethodImplOptions.NoInlining)] set; }
+        public string LocalPath { get; set; }
         /// <summary>
         /// 任务信息
         /// </summary>
-        public Object TaskInfo { [MethodImpl(MethodImplOptions.NoInlining)] get; [MethodImpl(MethodImplOptions.NoInlining)] set; }
+        public Object TaskInfo { get; set; }
         /// <summary>
         /// 需要下载的总字节数
         /// <para>此属性只能在下载进度变更后获得一次。</para>
         /// </summary>
-        public long TotalSize { [MethodImpl(MethodImplOptions.NoInlining)] get { return totalSize; } }
+        public long TotalSize { get { return totalSize; } }
         /// <summary>
         /// 当前已下载的字节数
         /// <para>此属性只能在下载进度变更后获得一次。</para>
         /// </summary>
-        public long DownloadSize { [MethodImpl(MethodImplOptions.NoInlining)] get { return downloadSize; } }
+        public long DownloadSize { get { return downloadSize; } }
         #endregion
 
         #region 事件
@@ -124,7 +123,6 @@ namespace CallaTra_Download_Engine
         /// <summary>
         /// 构造一个没有基础远程连接和本地路径下载任务
         /// </summary>
-        [MethodImpl(MethodImplOptions.NoInlining)]
         public DownloadTask()
         {
             // This default only matters for the parameterless constructor; the other one takes the
@@ -134,7 +132,6 @@ namespace CallaTra_Download_Engine
         /// <summary>
         /// 构造一个有基础远程连接和本地路径的下载任务
         /// </summary>
-        [MethodImpl(MethodImplOptions.NoInlining)]
         public DownloadTask(string remoteAddress,string localPath,Mode downloadMode)
         {
             DownloadMode = downloadMode;
@@ -144,7 +141,6 @@ namespace CallaTra_Download_Engine
         /// <summary>
         /// 开始下载
         /// </summary>
-        [MethodImpl(MethodImplOptions.NoInlining)]
         public void StartDownlaod()
         {
             // Reports -1 without starting any transfer when either address is missing.
@@ -159,7 +155,7 @@ namespace CallaTra_Download_Engine
             switch (DownloadMode)
             {
                 case Mode.File:
-                    DownloadDirectory();
+                    DownloadDirectly();
                     break;
                 case Mode.Stream:
                 case Mode.Bytes:
@@ -170,8 +166,7 @@ namespace CallaTra_Download_Engine
         /// <summary>
         /// 直接下载模式启动
         /// </summary>
-        [MethodImpl(MethodImplOptions.NoInlining)]
-        private void DownloadDirectory()
+        private void DownloadDirectly()
         {
             // A new WebClient is created on each start, with no proxy, so a second start runs a
             // second, separate transfer.
@@ -188,7 +183,6 @@ namespace CallaTra_Download_Engine
             downloader.DownloadFileAsync(new Uri(RemoteAddress), LocalPath);
         }
 
-        [MethodImpl(MethodImplOptions.NoInlining)]
         void downloader_DownloadProgressChanged(object sender, DownloadProgressChangedEventArgs e)
         {
             // TotalBytesToReceive is -1 when the server sends no length, and so is TotalSize then.
@@ -203,7 +197,6 @@ namespace CallaTra_Download_Engine
                 DownloadProgressChanged(downloadProgressInfo);
         }
 
-        [MethodImpl(MethodImplOptions.NoInlining)]
         void downloader_DownloadFileCompleted(object sender, AsyncCompletedEventArgs e)
         {
             if (DownloadFileCompleted != null)
