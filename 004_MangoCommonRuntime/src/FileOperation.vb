@@ -13,24 +13,24 @@ Public Class FileOperation
     Public Shared Function RuntimeFileCheck(ByVal IndexFilePath As String, ByVal DownloadFilePath As String, ByVal NetPath As String, ByVal AppPath As String) As Boolean
         If File.Exists(DownloadFilePath) Then File.Delete(DownloadFilePath)
         If File.Exists(IndexFilePath) Then
-            Dim md5 As New StreamReader(IndexFilePath, System.Text.Encoding.Default)
-            Dim FileStr As String = md5.ReadToEnd
-            md5.Close()
+            Dim IndexReader As New StreamReader(IndexFilePath, System.Text.Encoding.Default)
+            Dim FileStr As String = IndexReader.ReadToEnd
+            IndexReader.Close()
             FileStr = Replace(FileStr, "$NETPATH", NetPath)
             FileStr = Replace(FileStr, "$APPPATH", AppPath)
-            Dim Reader() As String = Split(FileStr, vbCrLf)
-            Dim ResultBoolean As Boolean = False
+            Dim Lines() As String = Split(FileStr, vbCrLf)
+            Dim FileMissing As Boolean = False
             Dim sBuilder As New StringBuilder
-            For i As Integer = 0 To Reader.Length - 1
-                If Len(Replace(Reader(i), " ", "")) > 0 And InStr(Reader(i), "///") = 0 Then
-                    Dim FileInfo() As String = Split(Reader(i), "----")
+            For i As Integer = 0 To Lines.Length - 1
+                If Len(Replace(Lines(i), " ", "")) > 0 And InStr(Lines(i), "///") = 0 Then
+                    Dim FileInfo() As String = Split(Lines(i), "----")
                     If Not File.Exists(FileInfo(2) + FileInfo(0)) Then
-                        ResultBoolean = True
-                        sBuilder.AppendLine(Reader(i))
+                        FileMissing = True
+                        sBuilder.AppendLine(Lines(i))
                     End If
                 End If
             Next
-            If ResultBoolean Then
+            If FileMissing Then
                 Dim Writer As New StreamWriter(DownloadFilePath, False, System.Text.Encoding.Default)
                 Writer.Write(sBuilder.ToString)
                 Writer.Close()

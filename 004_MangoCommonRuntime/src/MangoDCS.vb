@@ -23,8 +23,7 @@ Public Class MangoDCS
     ''' </summary>
     ''' <returns>status,Message,TimeOut,Key,Language,RtnCode</returns>
     Public Function ServerRequest() As String
-        Dim rtnstr As String = GetDetail("_Global_Files/Global_User_Index.asp?username=$USERNAME&password=$PASSWORD&code=" + SoftCode)
-        Return rtnstr
+        Return GetDetail("_Global_Files/Global_User_Index.asp?username=$USERNAME&password=$PASSWORD&code=" + SoftCode)
     End Function
 
     ''' <summary>
@@ -33,8 +32,7 @@ Public Class MangoDCS
     ''' <returns>状态码</returns>
     ''' <remarks>状态码0表示登陆成功,1表示失败</remarks>
     Public Function ServerLogin() As String
-        Dim rtnstr As String = GetDetail("_Global_Files/Global_User_Login.asp?username=$USERNAME&password=$PASSWORD&code=" + SoftCode + "&key=$KEY")
-        Return rtnstr
+        Return GetDetail("_Global_Files/Global_User_Login.asp?username=$USERNAME&password=$PASSWORD&code=" + SoftCode + "&key=$KEY")
     End Function
 
     ''' <summary>
@@ -43,8 +41,7 @@ Public Class MangoDCS
     ''' <returns>状态码</returns>
     ''' <remarks>状态码0表示退出成功,1表示失败</remarks>
     Public Function ServerExit() As String
-        Dim rtnstr As String = GetDetail("_Global_Files/Global_User_Exit.asp?username=$USERNAME&password=$PASSWORD&code=" + SoftCode + "&key=$KEY")
-        Return rtnstr
+        Return GetDetail("_Global_Files/Global_User_Exit.asp?username=$USERNAME&password=$PASSWORD&code=" + SoftCode + "&key=$KEY")
     End Function
 
     ''' <summary>
@@ -52,8 +49,7 @@ Public Class MangoDCS
     ''' </summary>
     ''' <returns>状态码0为成功</returns>
     Public Function Register() As String
-        Dim rtnstr As String = GetDetail("_Global_Files/Global_User_Register.asp?username=$USERNAME&password=$PASSWORD")
-        Return rtnstr
+        Return GetDetail("_Global_Files/Global_User_Register.asp?username=$USERNAME&password=$PASSWORD")
     End Function
 
     ''' <summary>
@@ -108,30 +104,28 @@ Public Class MangoDCS
     ''' <returns>明文密匙</returns>
     Public Function KeyDecipher(ByVal Password As String, ByVal KEY As String) As String
         Dim i, j As Integer
-        Dim readJM As String
         Dim DecryPassword As String = ""
-        Dim DecryKeyArr(Len(Password) - 1) As String
-        Dim EncryPassword(Len(KEY) - 1) As String
+        Dim PasswordChars(Len(Password) - 1) As String
+        Dim KeyChars(Len(KEY) - 1) As String
 
         For i = 0 To Len(Password) - 1
-            DecryKeyArr(i) = Mid(Password, i + 1, 1)
+            PasswordChars(i) = Mid(Password, i + 1, 1)
         Next i
         For i = 0 To Len(KEY) - 1
-            EncryPassword(i) = Mid(KEY, i + 1, 1)
+            KeyChars(i) = Mid(KEY, i + 1, 1)
         Next i
-        For j = 0 To DecryKeyArr.Length - 1
-            For i = 0 To EncryPassword.Length - 1
-                If DecryKeyArr(j) = EncryPassword(i) Then
+        For j = 0 To PasswordChars.Length - 1
+            For i = 0 To KeyChars.Length - 1
+                If PasswordChars(j) = KeyChars(i) Then
                     If i = 0 Then
-                        DecryPassword = DecryPassword + EncryPassword(EncryPassword.Length - 1)
+                        DecryPassword = DecryPassword + KeyChars(KeyChars.Length - 1)
                     Else
-                        DecryPassword = DecryPassword + EncryPassword(i - 1)
+                        DecryPassword = DecryPassword + KeyChars(i - 1)
                     End If
                     Exit For
                 End If
             Next i
         Next j
-        readJM = DecryPassword
-        Return readJM
+        Return DecryPassword
     End Function
 End Class

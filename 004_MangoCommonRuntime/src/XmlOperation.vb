@@ -10,20 +10,20 @@ Public Class XmlOperation
     End Sub
 
     Function GetElement(ByVal Node As String, ByVal Element As String) As String
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim temppointer As XmlNode
         ' Takes the first element with this name anywhere in the document.
         temppointer = xmlDoc.SelectSingleNode("//" + Node)
-        GetElement = temppointer.SelectSingleNode(Element).InnerText.ToString
+        GetElement = temppointer.SelectSingleNode(Element).InnerText
         Exit Function
-L0:
+ErrorHandler:
         ' A missing node or element, or a bad path, ends here, so callers get "$" instead of an
         ' exception.
         GetElement = "$"
     End Function
 
     Function SaveElement(ByVal Node As String, ByVal Element As String, ByVal Value As String) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim temppointer As XmlNode
         temppointer = xmlDoc.SelectSingleNode("//" + Node)
         temppointer.SelectSingleNode(Element).InnerText = Value
@@ -31,7 +31,7 @@ L0:
         SaveElement = True
         Exit Function
 ' A failed save still leaves the new text in the loaded document.
-L0:
+ErrorHandler:
         SaveElement = False
     End Function
 End Class
