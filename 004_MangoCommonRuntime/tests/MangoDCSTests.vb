@@ -10,7 +10,7 @@ Public Class MangoDCSTests
     End Sub
 
     <Fact>
-    Public Sub DataCenterJobs()
+    Public Sub RegisterCheckLoginAndExit()
         Using DataCenter As New StubServer("stubs/datacenter.py {0}")
             Dim DCS As New MangoDCS(DataCenter.Address & "Mango/", "07") With {.Username = "王五", .Password = "pw"}
             Assert.Equal("0", DCS.Register())
